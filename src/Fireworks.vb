@@ -199,7 +199,7 @@ Public Class Fireworks
         GTA.Native.Function.Call("PRINT_STRING_WITH_LITERAL_STRING_NOW", "STRING", smsg, time, 1)
     End Sub
 
-    Private Sub keyDown(sender As System.Object, e As GTA.KeyEventArgs) Handles Me.KeyDown
+    Private Sub keyDown(sender As System.Object, e As GTA.KeyEventArgs) Handles MyBase.KeyDown
         If Not bModOK OrElse Not bModLoaded Then
             Exit Sub
         End If
@@ -353,7 +353,7 @@ Public Class Fireworks
         Next
     End Sub
 
-    Private Sub keyUp(sender As System.Object, e As GTA.KeyEventArgs) Handles Me.KeyUp
+    Private Sub keyUp(sender As System.Object, e As GTA.KeyEventArgs) Handles MyBase.KeyUp
         If Not bModOK OrElse Not bModLoaded Then
             Exit Sub
         End If
@@ -625,6 +625,8 @@ Public Class Fireworks
         Select Case e.Command
             Case "?"
                 Game.Console.Print(scriptCommandLine & " - Show " & scriptDisplayName & " menu")
+            Case scriptCommandLine
+                showMenu()
         End Select
     End Sub
 
