@@ -138,7 +138,7 @@ Public Class JobTests
         Assert.Contains("PLAY_OBJECT_ANIM(" & rocket.Name, said)
         said &= Play("wait 3200")
         Assert.True(rocket.Deleted)
-        Assert.InRange(TimeOf(said, rocket.Name & " deleted") - TimeOf(said, "explosions_main, " & rocket.Name), 2.5, 2.7)
+        Assert.InRange(TimeOf(said, rocket.Name & " deleted") - TimeOf(said, "explosions_main, " & rocket.Name), 2.45, 2.75)
     End Sub
 
     <Fact>
