@@ -207,7 +207,10 @@ Namespace GTA
             End Get
         End Property
 
-        ''' <summary>Every bone sits at the ped's hand height: the stand-in keeps no skeleton.</summary>
+        ''' <summary>
+        ''' Every bone sits at the ped's hand height, and the rotation is not kept: the stand-in keeps
+        ''' no skeleton.
+        ''' </summary>
         Public Sub AttachToPed(ByVal ped As Ped, ByVal bone As Bone, ByVal offset As Vector3, ByVal rotation As Vector3)
             Detach()
             attachedPed = ped

@@ -107,11 +107,9 @@ Namespace GTA
         Public Shared ReadOnly Sounds As New Dictionary(Of Integer, String)
         Public Shared ReadOnly Effects As New Dictionary(Of Integer, String)
         Public Shared ReadOnly LoadedAnimSets As New List(Of String)
-        Public Shared Random As New Random
+        Friend Shared ReadOnly Random As New Random
         Public Shared NetworkSession, PartyMode, LanMode, PrintFrame As Boolean
         Shared lastMove As Date
-        Friend Shared lastID As Integer
-
         Shared started As Date = Now
 
         ''' <summary>Prints a line, behind the seconds since the world was made.</summary>
@@ -162,9 +160,7 @@ Namespace GTA
                     End If
                 Next
                 Frame.Clear()
-                For Each s As Script In Scripts.ToArray
-                    s.Raise(New GraphicsEventArgs)
-                Next
+                RaiseAll(New GraphicsEventArgs)
                 If PrintFrame Then
                     Print("frame:" & If(Frame.Count = 0, " nothing drawn", ""))
                     Frame.ForEach(AddressOf Print)
@@ -174,25 +170,25 @@ Namespace GTA
             Loop While Now < tEnd
         End Sub
 
+        Shared Sub RaiseAll(ByVal e As EventArgs, Optional ByVal keyDown As Boolean = True)
+            For Each s As Script In Scripts.ToArray
+                s.Raise(e, keyDown)
+            Next
+        End Sub
+
         Public Shared Sub KeyDown(ByVal key As Keys)
             If Not KeysHeld.Contains(key) Then KeysHeld.Add(key)
-            For Each s As Script In Scripts.ToArray
-                s.Raise(New KeyEventArgs(key))
-            Next
+            RaiseAll(New KeyEventArgs(key))
         End Sub
 
         Public Shared Sub KeyUp(ByVal key As Keys)
             KeysHeld.Remove(key)
-            For Each s As Script In Scripts.ToArray
-                s.Raise(New KeyEventArgs(key), False)
-            Next
+            RaiseAll(New KeyEventArgs(key), False)
         End Sub
 
         Public Shared Sub ConsoleCommand(ByVal text As String)
             Print("console> " & text)
-            For Each s As Script In Scripts.ToArray
-                s.Raise(New ConsoleEventArgs(text))
-            Next
+            RaiseAll(New ConsoleEventArgs(text))
         End Sub
 
         ''' <summary>Gives a ped a weapon, with its object in the hand, from the game's weapon data.</summary>
@@ -220,6 +216,8 @@ Namespace GTA.Native
     ''' answered from the stand-in's state, every other call is only printed and returns the default.
     ''' </summary>
     Public Class [Function]
+        Shared lastID As Integer
+
         Public Shared Sub [Call](ByVal name As String, ByVal ParamArray args() As System.Object)
             [Call](Of System.Object)(name, args)
         End Sub
@@ -244,16 +242,16 @@ Namespace GTA.Native
                 Case "HAS_CHAR_SPOTTED_CHAR_IN_FRONT"
                     Return a(0).SpotsPlayer
                 Case "GET_SOUND_ID"
-                    Host.lastID += 1
-                    Return Host.lastID
+                    lastID += 1
+                    Return lastID
                 Case "PLAY_SOUND_FROM_OBJECT", "PLAY_SOUND_FROM_POSITION"
                     If a(0) > -1 Then Host.Sounds(a(0)) = a(1)
                 Case "STOP_SOUND"
                     Host.Sounds.Remove(a(0))
                 Case "START_PTFX_ON_OBJ"
-                    Host.lastID += 1
-                    Host.Effects(Host.lastID) = a(0)
-                    Return Host.lastID
+                    lastID += 1
+                    Host.Effects(lastID) = a(0)
+                    Return lastID
                 Case "STOP_PTFX"
                     Host.Effects.Remove(a(0))
                 Case "REQUEST_ANIMS"

@@ -4,13 +4,16 @@
 Public Class JobTests
     ReadOnly iniFile As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "scripts", "Fireworks.ini")
 
-    ''' <summary>A new world with Fireworks loaded from the given INI text (Nothing: no INI).</summary>
-    Sub Begin(Optional ByVal ini As String = Nothing, Optional ByVal network As String = "off")
+    ''' <summary>
+    ''' A new world with Fireworks loaded from the given INI text (Nothing: no INI); returns what
+    ''' the load printed.
+    ''' </summary>
+    Function Begin(Optional ByVal ini As String = Nothing, Optional ByVal network As String = "off") As String
         IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(iniFile))
         If ini Is Nothing Then IO.File.Delete(iniFile) Else IO.File.WriteAllText(iniFile, ini)
         Program.Start()
-        Play("network " & network, "wait 800")
-    End Sub
+        Return Play("network " & network, "wait 800")
+    End Function
 
     ''' <summary>Plays the example's actions and returns what the game printed.</summary>
     Function Play(ByVal ParamArray actions() As String) As String
@@ -74,19 +77,13 @@ Public Class JobTests
 
     <Fact>
     Sub Refusal_InNetworkSession_NothingActs()
-        Dim said As String = Begin_Said("on")
+        Dim said As String = Begin(network:="on")
         Assert.Contains("You can't use this script in multiplayer", said)
         said = Play("key D0", "command menu", "console ?", "console Fireworks", "wait 50")
         Assert.Empty(Rockets)
         Assert.DoesNotContain("Show Fireworks menu", said)
         Assert.Equal("", Frame)
     End Sub
-
-    Function Begin_Said(ByVal network As String) As String
-        IO.File.Delete(iniFile)
-        Program.Start()
-        Return Play("network " & network, "wait 800")
-    End Function
 
     <Fact>
     Sub Menu_OpensShowsItems_FlipsOption_AndCloses()
