@@ -72,11 +72,8 @@ Public Class Menuz
         End If
         g.DrawText(title, 60 * widthCoef, 60 * heightCoef, Color.Orange)
         For i As Integer = 0 To items.Count - 1
-            If i = iSelected Then
-                g.DrawText("> " & items(i).description & items(i).descriptionAdd, 60 * widthCoef, (90 + 24 * i) * heightCoef, Color.Yellow)
-            Else
-                g.DrawText(items(i).description & items(i).descriptionAdd, 60 * widthCoef, (90 + 24 * i) * heightCoef, Color.White)
-            End If
+            Dim bSelected As Boolean = (i = iSelected)
+            g.DrawText(If(bSelected, "> ", "") & items(i).description & items(i).descriptionAdd, 60 * widthCoef, (90 + 24 * i) * heightCoef, If(bSelected, Color.Yellow, Color.White))
         Next
     End Sub
 End Class

@@ -116,8 +116,10 @@ Namespace GTA
             Name = kind & "#" & count
         End Sub
 
-        Protected Sub Note(ByVal what As String, ByVal before As System.Object, ByVal after As System.Object)
-            If Not Equals(before, after) Then Host.Print(Name & " " & what & " = " & after.ToString)
+        ''' <summary>Sets a field, printing the new value when it differs.</summary>
+        Protected Sub Change(Of T)(ByVal what As String, ByRef field As T, ByVal value As T)
+            If Not Equals(field, value) Then Host.Print(Name & " " & what & " = " & value.ToString)
+            field = value
         End Sub
 
         Public Overrides Function ToString() As String
@@ -156,8 +158,7 @@ Namespace GTA
                 Return mPosition
             End Get
             Set(ByVal value As Vector3)
-                Note("Position", mPosition, value)
-                mPosition = value
+                Change("Position", mPosition, value)
             End Set
         End Property
 
@@ -166,8 +167,7 @@ Namespace GTA
                 Return mRotation
             End Get
             Set(ByVal value As Vector3)
-                Note("Rotation", mRotation, value)
-                mRotation = value
+                Change("Rotation", mRotation, value)
             End Set
         End Property
 
@@ -176,8 +176,7 @@ Namespace GTA
                 Return mVelocity
             End Get
             Set(ByVal value As Vector3)
-                Note("Velocity", mVelocity, value)
-                mVelocity = value
+                Change("Velocity", mVelocity, value)
             End Set
         End Property
 
@@ -186,8 +185,7 @@ Namespace GTA
                 Return mFreeze
             End Get
             Set(ByVal value As Boolean)
-                Note("FreezePosition", mFreeze, value)
-                mFreeze = value
+                Change("FreezePosition", mFreeze, value)
             End Set
         End Property
 
@@ -196,8 +194,7 @@ Namespace GTA
                 Return mVisible
             End Get
             Set(ByVal value As Boolean)
-                Note("Visible", mVisible, value)
-                mVisible = value
+                Change("Visible", mVisible, value)
             End Set
         End Property
 
@@ -413,8 +410,7 @@ Namespace GTA
                 Return mHeading
             End Get
             Set(ByVal value As Single)
-                Note("Heading", mHeading, value)
-                mHeading = value
+                Change("Heading", mHeading, value)
             End Set
         End Property
 
