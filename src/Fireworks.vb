@@ -71,6 +71,7 @@ Public Class Fireworks
             If Not bModOK Then
                 msg(myNative.getScriptName() & ": You can't use this script in this kind of MP mode, only in party mode.", 3000)
                 Game.Console.Print(myNative.getScriptName() & ": You can't use this script in multiplayer because this is considered cheating.")
+                bModLoaded = True
                 Exit Sub
             End If
 
@@ -314,8 +315,10 @@ Public Class Fireworks
             Else
                 TFW.launcher.AttachToPed(Player.Character, CType(1232, Bone), New Vector3(0.18, 0, 0.1), New Vector3(0, Helper.DegreeToRadian(45), 0))
             End If
-            tmpLauncherInHands = TFW.launcher
-            playerHoldingFW = True
+            If Not bLaunch Then
+                tmpLauncherInHands = TFW.launcher
+                playerHoldingFW = True
+            End If
             If bLaunch Then
                 ' tmpLaunchDir must be set before TFW.launch, which reads it.
                 SomeNativeCalls.waitEx(25)
@@ -633,7 +636,9 @@ Public Class Fireworks
     Private Sub GraphicsEventHandler(ByVal sender As Object, ByVal e As GTA.GraphicsEventArgs) Handles Me.PerFrameDrawing
         If bModLoaded Then
             DisplayMessage.Tick(e)
-            mMenu.Tick(e.Graphics)
+            If bModOK Then
+                mMenu.Tick(e.Graphics)
+            End If
         End If
     End Sub
 

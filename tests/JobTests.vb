@@ -78,11 +78,13 @@ Public Class JobTests
     <Fact>
     Sub Refusal_InNetworkSession_NothingActs()
         Dim said As String = Begin(network:="on")
-        Assert.Contains("You can't use this script in multiplayer", said)
-        said = Play("key D0", "command menu", "console ?", "console Fireworks", "wait 50")
+        said &= Play("key D0", "command menu", "console ?", "console Fireworks", "wait 500")
         Assert.Empty(Rockets)
         Assert.DoesNotContain("Show Fireworks menu", said)
-        Assert.Equal("", Frame)
+        ' The load ends once refused: the line is said once, and the frame shows the message alone.
+        Assert.Equal(2, Split(said, "You can't use this script in multiplayer").Length)
+        Assert.Contains("only in party mode", Frame)
+        Assert.Single(Host.Frame)
     End Sub
 
     <Fact>
