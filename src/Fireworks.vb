@@ -83,9 +83,9 @@ Public Class Fireworks
             bOtherPedsShootFireworks = (myNative.mainSettings.settingsGetString("bOtherPedsShootFireworks", "general", "0", True) = "1")
 
             mMenu = New Menuz(scriptDisplayName)
-            mMenu.addItem("equip", "Pickup a Rocket Firework (" & CStr(hkEquip.ToString) & ")", "", "", "", Nothing)
-            mMenu.addItem("lightUp", "Light up (" & CStr(hkLightUp.ToString) & ")", "", "", "", Nothing)
-            mMenu.addItem("putOnGround", "Set on ground and light up (" & CStr(hkPutOnGround.ToString) & ")", "", "", "", Nothing)
+            mMenu.addItem("equip", "Pickup a Rocket Firework (" & hkEquip.ToString & ")", "", "", "", Nothing)
+            mMenu.addItem("lightUp", "Light up (" & hkLightUp.ToString & ")", "", "", "", Nothing)
+            mMenu.addItem("putOnGround", "Set on ground and light up (" & hkPutOnGround.ToString & ")", "", "", "", Nothing)
             mMenu.addItem("bShootFireworks", "Shoot fireworks with guns: ", CStr(bShootFireworks), "", "", Nothing)
             mMenu.addItem("bOtherPedsShootFireworks", "Other peds shoot fireworks with guns: ", CStr(bOtherPedsShootFireworks), "", "", Nothing)
             mMenu.addItem("close", "Close", "", "", "", Nothing)
@@ -603,7 +603,6 @@ Public Class Fireworks
     Private Sub camTick()
         If Player.Character.Weapons.Current = Weapon.Unarmed Then
             Dim spk As Boolean = Game.isGameKeyPressed(CType(1090, GameKey))
-            Dim canLook As Boolean = ((Player.Character.Velocity.Length > 0.2) OrElse spk)
             If spk Then
                 ' Mod 360 keeps the heading in range: a camera heading of 350 plus 30 gives 20.
                 Player.Character.Heading = (Game.CurrentCamera.Heading + 5) Mod 360
