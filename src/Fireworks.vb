@@ -17,7 +17,7 @@ Public Class Fireworks
     Dim timerLoadMod As Date
     Dim scriptDisplayName As String = "Fireworks"
     Dim scriptCommandLine As String = "Fireworks"
-    Dim sGUI As String = "2a99a77a-2f62-4dba-a3b0-294e208f6e67"
+    Dim sGUID As String = "2a99a77a-2f62-4dba-a3b0-294e208f6e67"
     Dim modFilesFolder As String = "Fireworks files"
     Dim bModOK As Boolean = False
 
@@ -55,11 +55,11 @@ Public Class Fireworks
             TRandom = New Random(Now.Millisecond)
             Wait(100 + TRandom.Next(10, 100))
             SomeNativeCalls.getMyHash()
-            Dim disc As Int16
-            For disc = 1 To 8
+            Dim modelNum As Int16
+            For modelNum = 1 To 8
                 ' Registers the same 8 model names that launcherModel draws from. Changing the
                 ' count here requires changing the Mod 8 in TFireworks.
-                SomeNativeCalls.insertLineIntoClothesIDE("fw_buscape_c" & CStr(disc) & ", null, 500, 12713984, 0, -0.189196, -0.205886, 0.0222006, 0.189196, 0.205886, 0.296478, 4.47035e-008, 0, 0.159339, 5.0, null")
+                SomeNativeCalls.insertLineIntoClothesIDE("fw_buscape_c" & CStr(modelNum) & ", null, 500, 12713984, 0, -0.189196, -0.205886, 0.0222006, 0.189196, 0.205886, 0.296478, 4.47035e-008, 0, 0.159339, 5.0, null")
             Next
 
             DisplayMessage = New SomeNativeCalls.TDisplayMsg
@@ -111,8 +111,8 @@ Public Class Fireworks
             myNative.loadAnimSet("fireworks", 1000)
             animsetCreate = New AnimationSet("throw_grenade")
             myNative.loadAnimSet("throw_grenade", 1000)
-            For disc = 1 To 8
-                SomeNativeCalls.clearObject("fw_buscape_c" & CStr(disc), False)
+            For modelNum = 1 To 8
+                SomeNativeCalls.clearObject("fw_buscape_c" & CStr(modelNum), False)
             Next
 
             myNative.LoadWeaponCfg()
@@ -131,7 +131,7 @@ Public Class Fireworks
     Private Sub waitForModMenuResponse()
         Try
             ' GUID must be assigned before the "add" command, which sends it.
-            GUID = New System.Guid(sGUI)
+            GUID = New System.Guid(sGUID)
             Dim tStart As Date = Now
             While Not bAddedToModsList AndAlso Now.Subtract(tStart).TotalMilliseconds < 1000
                 SendScriptCommand("54934b85-ffff-ffff-ffff-1051db2f6b29", "add", GUID.ToString, scriptDisplayName, "")
