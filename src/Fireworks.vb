@@ -641,11 +641,11 @@ Public Class Fireworks
         End If
     End Sub
 
+    ''' <summary>
+    ''' One firework's objects, timers and sounds. It lists itself in fireworksList on creation
+    ''' and removes itself in finish.
+    ''' </summary>
     Partial Private Class TFireworks
-        ''' <summary>
-        ''' One firework's objects, timers and sounds. It lists itself in fireworksList on creation
-        ''' and removes itself in finish.
-        ''' </summary>
         Dim startPos As Vector3
         Public launcher As GTA.Object = Nothing
         Public projectile As GTA.Object = Nothing
