@@ -318,8 +318,7 @@ Public Class Fireworks
             If Not bLaunch Then
                 tmpLauncherInHands = TFW.launcher
                 playerHoldingFW = True
-            End If
-            If bLaunch Then
+            Else
                 ' tmpLaunchDir must be set before TFW.launch, which reads it.
                 SomeNativeCalls.waitEx(25)
                 TFW.lightUp()
